@@ -363,7 +363,7 @@ Public Class IconFile
                 'if this is the 2nd time through the loop
                 'add the img.bitcount and img.size to the list at correct location.
                 'this list will then be sorted by size and pixel format.
-                Dim size_added As Boolean
+                Dim size_added As Boolean = False
                 Dim i2 As Integer = 0
                 Do While i2 <= sizeList.Count - 1
                     If e.SizePhysical.Width >= sizeList.Item(i2).Width And e.PixelFormat >= pixelList.Item(i2) Then
@@ -385,14 +385,14 @@ Public Class IconFile
 
         Dim i As Integer = 0
         'find where preffered size is in the size list
-        Do While size.Width < sizeList.Item(i).Width
+        Do While i < sizeList.Count - 1 AndAlso size.Width < sizeList.Item(i).Width
             i += 1
         Loop
 
         Dim preffS As Integer = sizeList.Item(i).Width
 
         'find where the preffered bitcount is in the pixel list
-        While pixelformat < pixelList.Item(i)
+        While i < pixelList.Count - 1 AndAlso pixelformat < pixelList.Item(i)
             i += 1
         End While
 

@@ -53,6 +53,9 @@ Public Class IconFileTests
     Public Sub GetIconReturnsTheExactOrTheBestMatch()
         Dim opened As IconFile = Open(ImageBytes(16, 32), ImageBytes(32, 32), ImageBytes(8, 32))
         Assert.Same(opened.Entries(1), opened.GetIcon(New Size(32, 32), PixelFormat.Format32bppArgb))
+        Assert.Same(opened.Entries(2), opened.GetIcon(New Size(12, 12), PixelFormat.Format32bppArgb))
+        Assert.Same(opened.Entries(2), opened.GetIcon(New Size(4, 4), PixelFormat.Format32bppArgb))
+        Assert.Same(opened.Entries(2), opened.GetIcon(New Size(16, 16), PixelFormat.Format4bppIndexed))
         Assert.Throws(Of ArgumentException)(Function() opened.GetIcon(New Size(16, 16), PixelFormat.Format16bppRgb565))
     End Sub
 
