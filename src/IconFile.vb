@@ -79,8 +79,8 @@ Friend Class PixelFormatCollection
 End Class
 
 Public Class IconImage
-    Private _width As Byte
-    Private _height As Byte
+    Private _width As Integer
+    Private _height As Integer
     Private _colorCount As Byte
     'Reserved byte must always be 0
     Private _planes As Int16
@@ -122,8 +122,8 @@ Public Class IconImage
 
         'BitmapInfoHeader
         _bhSize = br.ReadInt32
-        _width = CByte(br.ReadInt32)
-        _height = CByte(br.ReadInt32 / 2.0R)
+        _width = br.ReadInt32
+        _height = CInt(br.ReadInt32 / 2.0R)
         _planes = br.ReadInt16
         _bitCount = br.ReadInt16
         If br.ReadInt32 <> 0 Then
@@ -366,7 +366,7 @@ Public Class IconFile
                 Dim size_added As Boolean = False
                 Dim i2 As Integer = 0
                 Do While i2 <= sizeList.Count - 1
-                    If e.SizePhysical.Width >= sizeList.Item(i2).Width And e.PixelFormat >= pixelList.Item(i2) Then
+                    If e.SizePhysical.Width > sizeList.Item(i2).Width OrElse (e.SizePhysical.Width = sizeList.Item(i2).Width And Image.GetPixelFormatSize(e.PixelFormat) >= Image.GetPixelFormatSize(pixelList.Item(i2))) Then
                         sizeList.Insert(i2, e.SizePhysical)
                         pixelList.Insert(i2, e.PixelFormat)
                         size_added = True
@@ -392,7 +392,7 @@ Public Class IconFile
         Dim preffS As Integer = sizeList.Item(i).Width
 
         'find where the preffered bitcount is in the pixel list
-        While i < pixelList.Count - 1 AndAlso pixelformat < pixelList.Item(i)
+        While i < pixelList.Count - 1 AndAlso sizeList.Item(i + 1).Width = preffS AndAlso Image.GetPixelFormatSize(pixelformat) < Image.GetPixelFormatSize(pixelList.Item(i))
             i += 1
         End While
 

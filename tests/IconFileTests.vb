@@ -55,8 +55,10 @@ Public Class IconFileTests
         Assert.Same(opened.Entries(1), opened.GetIcon(New Size(32, 32), PixelFormat.Format32bppArgb))
         Assert.Same(opened.Entries(2), opened.GetIcon(New Size(12, 12), PixelFormat.Format32bppArgb))
         Assert.Same(opened.Entries(2), opened.GetIcon(New Size(4, 4), PixelFormat.Format32bppArgb))
-        Assert.Same(opened.Entries(2), opened.GetIcon(New Size(16, 16), PixelFormat.Format4bppIndexed))
+        Assert.Same(opened.Entries(0), opened.GetIcon(New Size(16, 16), PixelFormat.Format4bppIndexed))
         Assert.Throws(Of ArgumentException)(Function() opened.GetIcon(New Size(16, 16), PixelFormat.Format16bppRgb565))
+        opened = Open(ImageBytes(16, 32), ImageBytes(32, 4), ImageBytes(48, 4))
+        Assert.Same(opened.Entries(1), opened.GetIcon(New Size(40, 40), PixelFormat.Format4bppIndexed))
     End Sub
 
     <Fact>
