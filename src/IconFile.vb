@@ -384,15 +384,15 @@ Public Class IconFile
         Next
 
         Dim i As Integer = 0
-        'find where preffered size is in the size list
+        'find where preferred size is in the size list
         Do While i < sizeList.Count - 1 AndAlso size.Width < sizeList.Item(i).Width
             i += 1
         Loop
 
-        Dim preffS As Integer = sizeList.Item(i).Width
+        Dim preferredWidth As Integer = sizeList.Item(i).Width
 
-        'find where the preffered bitcount is in the pixel list
-        While i < pixelList.Count - 1 AndAlso sizeList.Item(i + 1).Width = preffS AndAlso Image.GetPixelFormatSize(pixelformat) < Image.GetPixelFormatSize(pixelList.Item(i))
+        'find where the preferred bitcount is in the pixel list
+        While i < pixelList.Count - 1 AndAlso sizeList.Item(i + 1).Width = preferredWidth AndAlso Image.GetPixelFormatSize(pixelformat) < Image.GetPixelFormatSize(pixelList.Item(i))
             i += 1
         End While
 
