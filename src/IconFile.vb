@@ -226,15 +226,14 @@ Public Class IconImage
             End While
         Next
 
-        Dim a, j, k As Integer
-        For a = 0 To _width - 1
-            For j = 0 To _height - 1
-                If _colourIndicies(a, j) = -1 Then
-                    Icon.SetPixel(a, j, Color.Transparent)
-                ElseIf _colourIndicies(a, j) < 0 OrElse _colourIndicies(a, j) >= _colours.Length Then
+        For x = 0 To _width - 1
+            For y = 0 To _height - 1
+                If _colourIndicies(x, y) = -1 Then
+                    Icon.SetPixel(x, y, Color.Transparent)
+                ElseIf _colourIndicies(x, y) < 0 OrElse _colourIndicies(x, y) >= _colours.Length Then
                     IconFile.ThrowInvalidFormat(New IOException("A pixel refers to a colour that is not in the colour table"))
                 Else
-                    Icon.SetPixel(a, j, _colours(_colourIndicies(a, j)))
+                    Icon.SetPixel(x, y, _colours(_colourIndicies(x, y)))
                 End If
             Next
         Next
