@@ -174,7 +174,7 @@ Public Class IconImage
         Next
 
         'Read the Bitmap Pixel Data
-        Dim y2, y3 As Integer
+        Dim y2, byteIndex, bitIndex As Integer
         Dim input(3) As Byte
         If PixelFormat = Imaging.PixelFormat.Format4bppIndexed Or PixelFormat = Imaging.PixelFormat.Format8bppIndexed Then 'if the image is 4 or 8 bit
             For y = _height - 1 To 0 Step -1
@@ -183,19 +183,19 @@ Public Class IconImage
                     Dim pixels() As Byte
                     input = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte} 'reads 4 bytes at a time so that br.BaseStream is always on a Int32 boundary
                     pixels = input
-                    For y3 = 0 To 3 'for bytes 0-3
-                        If y3 > 3 Or x > _width - 1 Then
+                    For byteIndex = 0 To 3 'for bytes 0-3
+                        If byteIndex > 3 Or x > _width - 1 Then
                             Exit For
                         End If
                         If PixelFormat = Imaging.PixelFormat.Format8bppIndexed Then
-                            _colourIndicies(x, y) = pixels(y3)
+                            _colourIndicies(x, y) = pixels(byteIndex)
                             x += 1
                         ElseIf PixelFormat = Imaging.PixelFormat.Format4bppIndexed Then
-                            If pixels(y3) < 16 Then
+                            If pixels(byteIndex) < 16 Then
                                 _colourIndicies(x, y) = 0
-                                _colourIndicies(x + 1, y) = pixels(y3)
+                                _colourIndicies(x + 1, y) = pixels(byteIndex)
                             Else
-                                Dim temp As String = pixels(y3).ToString("x")
+                                Dim temp As String = pixels(byteIndex).ToString("x")
                                 _colourIndicies(x, y) = CInt("&H" & temp.Substring(0, 1))
                                 _colourIndicies(x + 1, y) = CInt("&H" & temp.Substring(1, 1))
                             End If
@@ -213,13 +213,13 @@ Public Class IconImage
                 input = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte}
                 pixels = input
                 Dim bits As New BitArray(pixels)
-                y3 = 0
-                Do Until y3 >= bits.Length - 1 Or x >= _width - 1
+                bitIndex = 0
+                Do Until bitIndex >= bits.Length - 1 Or x >= _width - 1
                     For i = 0 To 7 'Get the 8 bits of the current byte
-                        If bits(y3) Then
+                        If bits(bitIndex) Then
                             _colourIndicies(x + 7 - i, y2) = -1
                         End If
-                        y3 += 1
+                        bitIndex += 1
                     Next
                     x += 8
                 Loop
