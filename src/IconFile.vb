@@ -175,14 +175,12 @@ Public Class IconImage
 
         'Read the Bitmap Pixel Data
         Dim y2, byteIndex, bitIndex As Integer
-        Dim input(3) As Byte
         If PixelFormat = Imaging.PixelFormat.Format4bppIndexed Or PixelFormat = Imaging.PixelFormat.Format8bppIndexed Then 'if the image is 4 or 8 bit
             For y = _height - 1 To 0 Step -1
                 x = 0
                 While x < _width - 1
                     Dim pixels() As Byte
-                    input = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte} 'reads 4 bytes at a time so that br.BaseStream is always on a Int32 boundary
-                    pixels = input
+                    pixels = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte} 'reads 4 bytes at a time so that br.BaseStream is always on a Int32 boundary
                     For byteIndex = 0 To 3 'for bytes 0-3
                         If byteIndex > 3 Or x > _width - 1 Then
                             Exit For
@@ -210,8 +208,7 @@ Public Class IconImage
             x = 0
             While x < _width - 1
                 Dim pixels() As Byte
-                input = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte}
-                pixels = input
+                pixels = New Byte() {br.ReadByte, br.ReadByte, br.ReadByte, br.ReadByte}
                 Dim bits As New BitArray(pixels)
                 bitIndex = 0
                 Do Until bitIndex >= bits.Length - 1 Or x >= _width - 1
